@@ -152,14 +152,16 @@ Public Class SummaryMaterialInDocument
             If groupOfShopID <> "" Then
                 sql &= "Where ProductLevelID IN (" & groupOfShopID & ") "
             End If
+            Dim orderOfShop As String = " ProductLevelOrder, ProductLevelID "
             Select Case columnNameForEachShop
                 Case UseColumnNameForSummaryShop.ProductLevelCode
-                    sql &= " Order by ProductLevelOrder, ProductLevelCode, ProductLevelID "
+                    orderOfShop = " ProductLevelOrder, ProductLevelCode, ProductLevelID "
                 Case UseColumnNameForSummaryShop.ProductLevelID
-                    sql &= " Order by ProductLevelOrder, ProductLevelID "
+                    orderOfShop = " ProductLevelOrder, ProductLevelID "
                 Case UseColumnNameForSummaryShop.ProductLevelName
-                    sql &= " Order by ProductLevelOrder, ProductLevelName, ProductLevelID "
+                    orderOfShop = " ProductLevelOrder, ProductLevelName, ProductLevelID "
             End Select
+            sql &= " Order by" & orderOfShop
             Dim listShop As DataTable = dbUtil.List(sql, objCnn)
 
             sql = "Drop Table If Exists " & resultTableName & ";"
@@ -204,7 +206,7 @@ Public Class SummaryMaterialInDocument
             If groupOfShopID <> "" Then
                 sql &= " Where pl.ProductLevelID IN (" & groupOfShopID & ") "
             End If
-            sql &= "Order by m.MaterialID, pl.ProductLevelOrder, pl.ProductLevelID "
+            sql &= "Order by m.MaterialID," & orderOfShop
             listShop = dbUtil.List(sql, objCnn)
 
             Dim sqlInsertDataIntoSummaryMaterialAmountByShop As String = ""
@@ -243,8 +245,7 @@ Public Class SummaryMaterialInDocument
                             End If
                             If isDirtyString Then
                                 insertDataIntoSummaryMaterialAmountByShopStringBuilder.Append(";")
-                                sqlInsertDataIntoSummaryMaterialAmountByShop = insertDataIntoSummaryMaterialAmountByShopStringBuilder.ToString()
-                                dbUtil.sqlExecute(sqlInsertDataIntoSummaryMaterialAmountByShop, objCnn)
+                                dbUtil.sqlExecute(insertDataIntoSummaryMaterialAmountByShopStringBuilder.ToString(), objCnn)
                                 insertDataIntoSummaryMaterialAmountByShopStringBuilder = New StringBuilder(sqlToInsertDataSummaryMaterialAmountByShop)
                                 numLetterOfInsertDataIntoSummaryMaterialAmountByShopStringBuilder = Len(sqlToInsertDataSummaryMaterialAmountByShop)
                                 isFirstTime = True
@@ -280,7 +281,7 @@ Public Class SummaryMaterialInDocument
                 End If
                 sqlInsertDataIntoSummaryMaterialAmountByShop &= ", " & tempSummaryAmount
             Next
-            If sqlInsertDataIntoSummaryMaterialAmountByShop <> "" Then
+            If Not isFirstTime Then
                 insertDataIntoSummaryMaterialAmountByShopStringBuilder.Append(";")
                 sqlInsertDataIntoSummaryMaterialAmountByShop = insertDataIntoSummaryMaterialAmountByShopStringBuilder.ToString()
                 dbUtil.sqlExecute(sqlInsertDataIntoSummaryMaterialAmountByShop, objCnn)
