@@ -169,19 +169,19 @@ Public Class SummaryMaterialInDocument
             Dim sqlToCreateTable As String = "Create Table If Not Exists " & resultTableName & " (MaterialID int NOT NULL, MaterialCode varchar(50) NULL, MaterialName varchar(100) NULL,  MaterialDeptID int NOT NULL, Deleted tinyint NOT NULL, UnitSmallID int NOT NULL,  UnitSmallName varchar(50) NULL "
             Dim sqlToInsertDataSummaryMaterialAmountByShop As String = "Insert INTO " & resultTableName & "(MaterialID, MaterialCode,  MaterialName, MaterialDeptID, Deleted, UnitSmallID, UnitSmallName "
             For i As Integer = 0 To listShop.Rows.Count - 1
-                sqlToCreateTable &= ", " & prefixColumnShopName
+                sqlToCreateTable &= ", `" & prefixColumnShopName
                 Select Case columnNameForEachShop
                     Case UseColumnNameForSummaryShop.ProductLevelCode
                         sqlToCreateTable &= listShop.Rows.Item(i).Item("ProductLevelCode")
-                        sqlToInsertDataSummaryMaterialAmountByShop &= ", " & prefixColumnShopName & listShop.Rows.Item(i).Item("ProductLevelCode")
+                        sqlToInsertDataSummaryMaterialAmountByShop &= ", `" & prefixColumnShopName & listShop.Rows.Item(i).Item("ProductLevelCode") & "`"
                     Case UseColumnNameForSummaryShop.ProductLevelID
                         sqlToCreateTable &= listShop.Rows.Item(i).Item("ProductLevelID")
-                        sqlToInsertDataSummaryMaterialAmountByShop &= ", " & prefixColumnShopName & listShop.Rows.Item(i).Item("ProductLevelID")
+                        sqlToInsertDataSummaryMaterialAmountByShop &= ", `" & prefixColumnShopName & listShop.Rows.Item(i).Item("ProductLevelID") & "`"
                     Case UseColumnNameForSummaryShop.ProductLevelName
                         sqlToCreateTable &= listShop.Rows.Item(i).Item("ProductLevelName")
-                        sqlToInsertDataSummaryMaterialAmountByShop &= ", " & prefixColumnShopName & listShop.Rows.Item(i).Item("ProductLevelName")
+                        sqlToInsertDataSummaryMaterialAmountByShop &= ", `" & prefixColumnShopName & listShop.Rows.Item(i).Item("ProductLevelName") & "`"
                 End Select
-                sqlToCreateTable &= " decimal(18,4) NOT NULL "
+                sqlToCreateTable &= "` decimal(18,4) NOT NULL "
             Next
             sqlToCreateTable &= ", SummaryAmount decimal(18,4)); "
             sqlToInsertDataSummaryMaterialAmountByShop &= ", SummaryAmount) VALUES "

@@ -18,7 +18,7 @@ Public Class SummaryMaterialInDocumentTests
         Exec("Insert Into UnitSmall Values (1, 'pcs')")
         Exec("Insert Into MaterialDept Values (1, 1), (2, 2), (3, 3)")
         Exec("Insert Into Materials Values (1, 'M1', 'Flour', 1, 0, 1), (2, 'M2', @p0, 2, 0, 1), (3, 'M3', 'Old salt', 3, 1, 1)", "O'Brien")
-        Exec("Insert Into ProductLevel Values (1, 'Z1', 'North', 0), (2, 'A2', 'East', 0), (10, 'W10', 'Warehouse', 1), (11, 'W11', 'Backroom', 1)")
+        Exec("Insert Into ProductLevel Values (1, 'Z1', 'North Gate', 0), (2, 'A2', 'East', 0), (10, 'W10', 'Warehouse', 1), (11, 'W11', 'Backroom', 1)")
         For Each shop In {1, 2}
             Exec("Insert Into DocumentType Values (1, 2, @p0, 0, 1), (2, 2, @p0, 0, -1), (25, 2, @p0, 0, 1), (17, 2, @p0, 0, -1)", shop)
         Next
@@ -156,7 +156,7 @@ Public Class SummaryMaterialInDocumentTests
         Assert.True(ByShop("1", naming:=SummaryMaterialInDocument.UseColumnNameForSummaryShop.ProductLevelCode), errorText)
         Assert.Equal({10D, 5D, 15D}, Amounts(Result().Rows(0), "SZ1", "SA2"))
         Assert.True(ByShop("1", naming:=SummaryMaterialInDocument.UseColumnNameForSummaryShop.ProductLevelName), errorText)
-        Assert.Equal({10D, 5D, 15D}, Amounts(Result().Rows(0), "SNorth", "SEast"))
+        Assert.Equal({10D, 5D, 15D}, Amounts(Result().Rows(0), "SNorth Gate", "SEast"))
     End Sub
 
     <Fact>
