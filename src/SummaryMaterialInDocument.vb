@@ -59,32 +59,32 @@ Public Class SummaryMaterialInDocument
             Select Case shopColumnType
                 Case UsingShopColumnType.UsingProductLevelIDNormalDocument
                     Dim arrOfDocType() As String = Split(docType, ",")
-                    Dim arrOrdinaryDocType As String = ""
-                    Dim arrSpecialDocType As String = ""
+                    Dim ordinaryDocTypeFilter As String = ""
+                    Dim specialDocTypeFilter As String = ""
                     For i As Integer = 0 To arrOfDocType.Length - 1
                         Select Case CInt(arrOfDocType(i))
                             Case 25, 1001
-                                arrSpecialDocType &= arrOfDocType(i) & ", "
+                                specialDocTypeFilter &= arrOfDocType(i) & ", "
                             Case Else
-                                arrOrdinaryDocType &= arrOfDocType(i) & ", "
+                                ordinaryDocTypeFilter &= arrOfDocType(i) & ", "
                         End Select
                     Next
 
-                    If arrOrdinaryDocType <> "" Then
-                        arrOrdinaryDocType = " d.DocumentTypeID IN (" & Mid(arrOrdinaryDocType, 1, Len(arrOrdinaryDocType) - 2) & ") "
+                    If ordinaryDocTypeFilter <> "" Then
+                        ordinaryDocTypeFilter = " d.DocumentTypeID IN (" & Mid(ordinaryDocTypeFilter, 1, Len(ordinaryDocTypeFilter) - 2) & ") "
                     End If
-                    If arrSpecialDocType <> "" Then
-                        arrSpecialDocType = " d.DocumentTypeID IN (" & Mid(arrSpecialDocType, 1, Len(arrSpecialDocType) - 2) & ") AND d.FromInvID <= 1 "
+                    If specialDocTypeFilter <> "" Then
+                        specialDocTypeFilter = " d.DocumentTypeID IN (" & Mid(specialDocTypeFilter, 1, Len(specialDocTypeFilter) - 2) & ") AND d.FromInvID <= 1 "
                     End If
-                    If arrOrdinaryDocType <> "" And arrSpecialDocType <> "" Then
-                        arrOrdinaryDocType = " AND ((" & arrOrdinaryDocType & ") OR (" & arrSpecialDocType & ")) "
-                    ElseIf arrSpecialDocType <> "" Then
-                        arrOrdinaryDocType = " AND " & arrSpecialDocType
+                    If ordinaryDocTypeFilter <> "" And specialDocTypeFilter <> "" Then
+                        ordinaryDocTypeFilter = " AND ((" & ordinaryDocTypeFilter & ") OR (" & specialDocTypeFilter & ")) "
+                    ElseIf specialDocTypeFilter <> "" Then
+                        ordinaryDocTypeFilter = " AND " & specialDocTypeFilter
                     Else
-                        arrOrdinaryDocType = " AND " & arrOrdinaryDocType
+                        ordinaryDocTypeFilter = " AND " & ordinaryDocTypeFilter
                     End If
 
-                    sql = "Insert INTO SummaryMaterialAmount" & staffID & "(MaterialID, MaterialSmallAmount, ProductLevelID)  Select dd.ProductID, Sum(dd.UnitSmallAmount * dt.MovementInStock), d.ProductLevelID From Document d, DocDetail dd, DocumentType dt, SelectMaterialForSummary" & staffID & " m Where d.DocumentID = dd.DocumentID AND d.ShopID = dd.ShopID AND  d.DocumentDate >= " & docStartDate & " AND d.DocumentDate <= " & docToDate & " AND  d.DocumentStatus IN (" & docStatus & ") AND  m.MaterialID = dd.ProductID AND dt.DocumentTypeID = d.DocumentTypeID AND dt.LangID = 2 AND  dt.ShopID = d.ShopID AND dt.ComputerID = 0 " & arrOrdinaryDocType
+                    sql = "Insert INTO SummaryMaterialAmount" & staffID & "(MaterialID, MaterialSmallAmount, ProductLevelID)  Select dd.ProductID, Sum(dd.UnitSmallAmount * dt.MovementInStock), d.ProductLevelID From Document d, DocDetail dd, DocumentType dt, SelectMaterialForSummary" & staffID & " m Where d.DocumentID = dd.DocumentID AND d.ShopID = dd.ShopID AND  d.DocumentDate >= " & docStartDate & " AND d.DocumentDate <= " & docToDate & " AND  d.DocumentStatus IN (" & docStatus & ") AND  m.MaterialID = dd.ProductID AND dt.DocumentTypeID = d.DocumentTypeID AND dt.LangID = 2 AND  dt.ShopID = d.ShopID AND dt.ComputerID = 0 " & ordinaryDocTypeFilter
                     If groupOfProductLevelID <> "" Then
                         sql &= " AND d.ProductLevelID IN (" & groupOfProductLevelID & ") "
                     End If
