@@ -190,11 +190,11 @@ Public Class SummaryMaterialInDocument
             dbUtil.sqlExecute(sqlToCreateTable, objCnn)
 
             sql = "Show Variables "
-            listShop = dbUtil.List(sql, objCnn)
+            Dim serverVariables As DataTable = dbUtil.List(sql, objCnn)
             Dim maxAllowedPacket As Integer = 1048000
-            For i As Integer = 0 To listShop.Rows.Count - 1
-                If listShop.Rows(i)("Variable_Name") = "max_allowed_packet" Then
-                    maxAllowedPacket = CInt(listShop.Rows(i)("Value"))
+            For i As Integer = 0 To serverVariables.Rows.Count - 1
+                If serverVariables.Rows(i)("Variable_Name") = "max_allowed_packet" Then
+                    maxAllowedPacket = CInt(serverVariables.Rows(i)("Value"))
                     Exit For
                 End If
             Next
@@ -207,7 +207,7 @@ Public Class SummaryMaterialInDocument
                 sql &= " Where pl.ProductLevelID IN (" & groupOfShopID & ") "
             End If
             sql &= "Order by m.MaterialID," & orderOfShop
-            listShop = dbUtil.List(sql, objCnn)
+            Dim materialAmountByShop As DataTable = dbUtil.List(sql, objCnn)
 
             Dim sqlInsertDataIntoSummaryMaterialAmountByShop As String = ""
             Dim insertDataIntoSummaryMaterialAmountByShopStringBuilder As New StringBuilder(sqlToInsertDataSummaryMaterialAmountByShop)
@@ -220,11 +220,11 @@ Public Class SummaryMaterialInDocument
             Dim summaryAmountOfMaterial As Decimal
             Dim isDirtyString As Boolean
 
-            For i As Integer = 0 To listShop.Rows.Count
-                If i = listShop.Rows.Count Then
+            For i As Integer = 0 To materialAmountByShop.Rows.Count
+                If i = materialAmountByShop.Rows.Count Then
                     isNewMaterialID = True
                 Else
-                    If tempMaterialID <> listShop.Rows(i)("MaterialID") Then
+                    If tempMaterialID <> materialAmountByShop.Rows(i)("MaterialID") Then
                         isNewMaterialID = True
                     Else
                         isNewMaterialID = False
@@ -261,20 +261,20 @@ Public Class SummaryMaterialInDocument
 
 
                     summaryAmountOfMaterial = 0
-                    If i = listShop.Rows.Count Then
+                    If i = materialAmountByShop.Rows.Count Then
                         Exit For
                     End If
 
-                    sqlInsertDataIntoSummaryMaterialAmountByShop = "(" & listShop.Rows.Item(i).Item("MaterialID") & _
-                    ", '" & jalneNoUtil.jalneNoUtil.ReplaceSuitableStringForSQL(listShop.Rows.Item(i).Item("MaterialCode")) & _
-                    "', '" & jalneNoUtil.jalneNoUtil.ReplaceSuitableStringForSQL(listShop.Rows.Item(i).Item("MaterialName")) & "', " & listShop.Rows.Item(i).Item("MaterialDeptID") & _
-                    ", " & listShop.Rows.Item(i).Item("Deleted") & ", " & listShop.Rows.Item(i).Item("UnitSmallID") & _
-                    ", '" & jalneNoUtil.jalneNoUtil.ReplaceSuitableStringForSQL(listShop.Rows.Item(i).Item("UnitSmallName")) & "' "
+                    sqlInsertDataIntoSummaryMaterialAmountByShop = "(" & materialAmountByShop.Rows.Item(i).Item("MaterialID") & _
+                    ", '" & jalneNoUtil.jalneNoUtil.ReplaceSuitableStringForSQL(materialAmountByShop.Rows.Item(i).Item("MaterialCode")) & _
+                    "', '" & jalneNoUtil.jalneNoUtil.ReplaceSuitableStringForSQL(materialAmountByShop.Rows.Item(i).Item("MaterialName")) & "', " & materialAmountByShop.Rows.Item(i).Item("MaterialDeptID") & _
+                    ", " & materialAmountByShop.Rows.Item(i).Item("Deleted") & ", " & materialAmountByShop.Rows.Item(i).Item("UnitSmallID") & _
+                    ", '" & jalneNoUtil.jalneNoUtil.ReplaceSuitableStringForSQL(materialAmountByShop.Rows.Item(i).Item("UnitSmallName")) & "' "
                 End If
-                tempMaterialID = listShop.Rows.Item(i).Item("MaterialID")
-                tempDeleted = listShop.Rows.Item(i).Item("Deleted")
-                If Not IsDBNull(listShop.Rows.Item(i).Item("MaterialSmallAmount")) Then
-                    tempSummaryAmount = CDec(listShop.Rows.Item(i).Item("MaterialSmallAmount"))
+                tempMaterialID = materialAmountByShop.Rows.Item(i).Item("MaterialID")
+                tempDeleted = materialAmountByShop.Rows.Item(i).Item("Deleted")
+                If Not IsDBNull(materialAmountByShop.Rows.Item(i).Item("MaterialSmallAmount")) Then
+                    tempSummaryAmount = CDec(materialAmountByShop.Rows.Item(i).Item("MaterialSmallAmount"))
                     summaryAmountOfMaterial += tempSummaryAmount
                 Else
                     tempSummaryAmount = 0
