@@ -218,7 +218,6 @@ Public Class SummaryMaterialInDocument
             Dim tempDeleted As Integer
             Dim tempSummaryAmount As Decimal
             Dim summaryAmountOfMaterial As Decimal
-            Dim isDirtyString As Boolean
 
             For i As Integer = 0 To materialAmountByShop.Rows.Count
                 If i = materialAmountByShop.Rows.Count Then
@@ -239,11 +238,6 @@ Public Class SummaryMaterialInDocument
                             sqlInsertDataIntoSummaryMaterialAmountByShop &= ", " & summaryAmountOfMaterial & ")"
                             numLetterOfInsertDataIntoSummaryMaterialAmountByShopStringBuilder += Len(sqlInsertDataIntoSummaryMaterialAmountByShop) + 2
                             If numLetterOfInsertDataIntoSummaryMaterialAmountByShopStringBuilder >= maxAllowedPacket Then
-                                isDirtyString = True
-                            Else
-                                isDirtyString = False
-                            End If
-                            If isDirtyString Then
                                 insertDataIntoSummaryMaterialAmountByShopStringBuilder.Append(";")
                                 dbUtil.sqlExecute(insertDataIntoSummaryMaterialAmountByShopStringBuilder.ToString(), objCnn)
                                 insertDataIntoSummaryMaterialAmountByShopStringBuilder = New StringBuilder(sqlToInsertDataSummaryMaterialAmountByShop)
