@@ -277,11 +277,10 @@ Public Class SummaryMaterialInDocument
             Next
             If Not isFirstTime Then
                 insertDataIntoSummaryMaterialAmountByShopStringBuilder.Append(";")
-                sqlInsertDataIntoSummaryMaterialAmountByShop = insertDataIntoSummaryMaterialAmountByShopStringBuilder.ToString()
-                dbUtil.sqlExecute(sqlInsertDataIntoSummaryMaterialAmountByShop, objCnn)
+                dbUtil.sqlExecute(insertDataIntoSummaryMaterialAmountByShopStringBuilder.ToString(), objCnn)
             End If
-            sqlInsertDataIntoSummaryMaterialAmountByShop = "Delete From " & resultTableName & " Where Deleted = 0 AND SummaryAmount = 0 "
-            dbUtil.sqlExecute(sqlInsertDataIntoSummaryMaterialAmountByShop, objCnn)
+            sql = "Delete From " & resultTableName & " Where Deleted = 0 AND SummaryAmount = 0 "
+            dbUtil.sqlExecute(sql, objCnn)
 
         Catch ex As Exception
             errorText = ex.ToString
