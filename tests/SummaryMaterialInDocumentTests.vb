@@ -63,7 +63,7 @@ Public Class SummaryMaterialInDocumentTests
     End Function
 
     <Fact>
-    Public Sub J1_SumsAmountsPerShop()
+    Public Sub SumsAmountsPerShop()
         Doc(1, 1, 2, 0, 0, 1, 10, 2, 4)
         Doc(1, 2, 2, 0, 0, 1, 3)
         Doc(2, 1, 2, 0, 0, 1, 5)
@@ -77,7 +77,7 @@ Public Class SummaryMaterialInDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J2_SumsAmountsPerReceivingInventory()
+    Public Sub SumsAmountsPerReceivingInventory()
         Doc(1, 1, 2, 0, 10, 1, 6)
         Doc(2, 1, 2, 0, 11, 1, 2, 2, 3)
         Assert.True(SummaryMaterialInDocument.CreateTableForSummaryMaterialAmountByShopDisplayToInvIDFilterAtProductLevelID(db, cnn, "1", "'2026-01-01'", "'2026-01-31'", "2", "7", "1,2", "10,11", "SummaryResult", "S", SummaryMaterialInDocument.UseColumnNameForSummaryShop.ProductLevelID, errorText), errorText)
@@ -87,7 +87,7 @@ Public Class SummaryMaterialInDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J3_SumsAmountsPerShopForChosenInventories()
+    Public Sub SumsAmountsPerShopForChosenInventories()
         Doc(1, 1, 2, 0, 10, 1, 6)
         Doc(2, 1, 2, 0, 10, 1, 2)
         Doc(1, 1, 2, 0, 11, 1, 9)
@@ -98,7 +98,7 @@ Public Class SummaryMaterialInDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J4_LaysOutTheCallersOwnAmounts()
+    Public Sub LaysOutTheCallersOwnAmounts()
         Exec("Create Table Own7 (MaterialID int, MaterialSmallAmount decimal(18,4), ProductLevelID int)")
         Exec("Insert Into Own7 Values (1, 4, 1), (1, 1.5, 2), (2, 2, 2)")
         Assert.True(SummaryMaterialInDocument.CreateTableForSummaryMaterialAmountByShopUsingOwnTempTable(db, cnn, "7", "1,2", "", "Own7", "SummaryResult", "S", SummaryMaterialInDocument.UseColumnNameForSummaryShop.ProductLevelID, errorText), errorText)
